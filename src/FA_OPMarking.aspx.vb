@@ -136,8 +136,8 @@ Public Class FA_OPMarking
                     ' After a successful save, the counts are refreshed first, then the grid
                     ' switches to the mapped view.
                     FillMarkedStatus()
-                    FillRepeater(False, "", Nothing)
                     grdMarking.PageIndex = 0
+                    FillRepeater(False, "", Nothing)
                     _genFun.RunScript(Me, "SetActiveButtonClass('btnMarked');", True)
                     hdnAttrId.Value = "btnMarked"
                 Else
@@ -269,8 +269,8 @@ Public Class FA_OPMarking
     ''' <summary>
     ''' Matches the filter literally and case-insensitively, HTML-encoding all text. openTag is
     ''' inserted raw and always closed with &lt;/span&gt;, so it must open a span. The highlighted
-    ''' part shows the filter as typed, e.g. "Blood" with "bl" gives
-    ''' "&lt;span&gt;bl&lt;/span&gt;ood". An empty filter returns the whole text encoded.
+    ''' part shows the matched text in its own case, e.g. "Blood" with "bl" gives
+    ''' "&lt;span&gt;Bl&lt;/span&gt;ood". An empty filter returns the whole text encoded.
     ''' </summary>
     Private Shared Function HighlightText(ByVal text As String, ByVal filter As String, ByVal openTag As String) As String
         Dim sb As New StringBuilder()
@@ -278,7 +278,7 @@ Public Class FA_OPMarking
         If Not String.IsNullOrEmpty(filter) Then
             For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(text, System.Text.RegularExpressions.Regex.Escape(filter), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 sb.Append(HttpUtility.HtmlEncode(text.Substring(pos, m.Index - pos)))
-                sb.Append(openTag).Append(HttpUtility.HtmlEncode(filter)).Append("</span>")
+                sb.Append(openTag).Append(HttpUtility.HtmlEncode(m.Value)).Append("</span>")
                 pos = m.Index + m.Length
             Next
         End If
