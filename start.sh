@@ -53,7 +53,7 @@ nginx -c "$RUN/nginx.conf" </dev/null >"$RUN/nginx.log" 2>&1 &
 echo $! > "$RUN/nginx.pid"
 URL=http://127.0.0.1:$PORT/FA_OPMarking.aspx
 for i in $(seq 90); do
-  curl -sf -o /dev/null -m 60 "http://127.0.0.1:$PORT/stubs/Login.aspx" && curl -sf -o /dev/null -m 60 -L "$URL" && { echo "$URL"; exit 0; }
+  curl -sf -o /dev/null -m 60 -L "$URL" && { echo "$URL"; exit 0; }
   sleep 2
 done
 echo "the site did not answer: see $RUN/*.log" >&2; exit 1
