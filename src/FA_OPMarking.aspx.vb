@@ -169,6 +169,7 @@ Public Class FA_OPMarking
 
     Protected Sub btnView_ServerClick(sender As Object, e As System.EventArgs) Handles btnView.ServerClick
         Try
+            grdMarking.PageIndex = 0
             FillRepeaterByStatus(txtSearch.Value)
 
         Catch ex As Exception
@@ -189,11 +190,14 @@ Public Class FA_OPMarking
     End Sub
 
     ''' <summary>
-    ''' Reloads the counts for the chosen procedure and outlet, then shows all lines.
+    ''' Reloads the counts for the chosen procedure and outlet, then shows all lines from the first
+    ''' page, with no filter chosen.
     ''' </summary>
     Protected Sub counterok_Click(sender As Object, e As System.EventArgs) Handles counterok.ServerClick
         FillMarkedStatus()
         _genFun.RunScript(Me, "SetVisibility('A')", True)
+        grdMarking.PageIndex = 0
+        hdnAttrId.Value = ""
         FillRepeater(False, "ALL", Nothing)
     End Sub
 

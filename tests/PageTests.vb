@@ -30,6 +30,12 @@ Public Class PageTests
         Dim b As Browser = Opened("P1")
         Assert.Equal({"11", "3", "14"}, {b.Value("btnMarkPending"), b.Value("btnMarked"), b.Value("btnTotal")})
         Assert.Equal("D01,D02,D03,D04,D05,D06,D07,D08,D09,D10", b.Lines())
+        b.PostBack("btnMarked")
+        b.PostBack("counterok", ("txtSelProc", "P1"))
+        b.PostBack("grdMarking|Page$2")
+        Assert.Equal("D11,D12,D13,D14", b.Lines())
+        b.PostBack("counterok", ("txtSelProc", "P4"))
+        Assert.Equal("D01,D02,D03,D04,D05,D06,D07,D08,D09,D10", b.Lines())
 
         b.PostBack("counterok", ("txtSelProc", "P2"))
         Assert.Contains("$('#btnTotal').trigger('click')", b.Html)
@@ -59,6 +65,11 @@ Public Class PageTests
         Assert.Equal("D04,D06,D08,D10,D12,D14", b.Lines())
         b.PostBack("btnClear")
         Assert.Equal("D04,D05,D06,D07,D08,D09,D10,D11,D12,D13", b.Lines())
+
+        b = Opened("P4", "btnTotal")
+        b.PostBack("grdMarking|Page$2")
+        b.PostBack("btnView", ("txtSearch", "Microbiology"))
+        Assert.Equal("D01,D02,D03,D04,D05,D06,D07,D08,D09,D10", b.Lines())
     End Sub
 
     <Fact>
