@@ -291,13 +291,13 @@ Public Class FA_OPMarking
     End Function
 
     ''' <summary>
-    ''' typ True selects pending lines and False mapped lines. all = "ALL" selects every line.
+    ''' pending True selects pending lines and False mapped lines. all = "ALL" selects every line.
     ''' strKeywd is the search text.
     ''' </summary>
-    Public Sub FillRepeater(ByVal typ As Boolean, Optional ByVal all As String = "", Optional ByVal strKeywd As String = Nothing)
+    Public Sub FillRepeater(ByVal pending As Boolean, Optional ByVal all As String = "", Optional ByVal strKeywd As String = Nothing)
         Try
             Dim Tdt As New DataTable
-            Tdt = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), typ, all, strKeywd, hdnOutletCode.Value, txtSelProc.Value)
+            Tdt = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), pending, all, strKeywd, hdnOutletCode.Value, txtSelProc.Value)
             If Tdt.Rows.Count > 0 And Not IsNothing(Tdt) Then
                 grdMarking.DataSource = Tdt
                 grdMarking.DataBind()
@@ -316,23 +316,23 @@ Public Class FA_OPMarking
 
     Public Sub FillMarkedStatus()
         Try
+            Dim dtPending As New DataTable
             Dim dtMarked As New DataTable
-            Dim dtUnMarked As New DataTable
             Dim dtTotal As New DataTable
             Dim _genFun As New GenFunction
             ' The True query gives the pending count, the False query the mapped count, and "ALL"
             ' the total. Page_Load compares these stored values.
-            dtMarked = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), True, "", "", hdnOutletCode.Value, txtSelProc.Value)
-            If dtMarked.Rows.Count > 0 And Not IsNothing(dtMarked) Then
+            dtPending = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), True, "", "", hdnOutletCode.Value, txtSelProc.Value)
+            If dtPending.Rows.Count > 0 And Not IsNothing(dtPending) Then
 
             Else
                 ' With nothing pending, the client clicks btnTotal so that the full list is
                 ' loaded.
                 _genFun.RunScript(Me, "$('#btnTotal').trigger('click')", True)
             End If
-            btnMarkPending.Value = dtMarked.Rows.Count
-            dtUnMarked = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), False, "", "", hdnOutletCode.Value, txtSelProc.Value)
-            btnMarked.Value = dtUnMarked.Rows.Count
+            btnMarkPending.Value = dtPending.Rows.Count
+            dtMarked = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), False, "", "", hdnOutletCode.Value, txtSelProc.Value)
+            btnMarked.Value = dtMarked.Rows.Count
             dtTotal = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), False, "ALL", "", hdnOutletCode.Value, txtSelProc.Value)
             btnTotal.Value = dtTotal.Rows.Count
             ' Value holds the count as text, so the comparison with 0 relies on VB converting the
