@@ -127,7 +127,6 @@ Public Class FA_OPMarking
                     End If
                 Next
             End With
-            sExceptObj = New Object
             sExceptObj = _FAInterfaceBLL.SaveOPMapping(FAAccountMapObj)
             ' A non-Boolean return shows no message and leaves the grid as it was.
             If TypeOf sExceptObj Is Boolean Then
@@ -210,10 +209,7 @@ Public Class FA_OPMarking
     Public Shared Function LoadAjax(paramData As Dictionary(Of String, String)) As String
         Dim tblData As DataTable
         Dim _FAInterface As New FAInterfaceBLL
-        tblData = New DataTable
         Dim sbData As StringBuilder = New StringBuilder()
-        Dim _genFun As New GenFunction
-        sbData.Append("")
 
         Try
             ' Len of a missing session value is 0, so an expired session gets a message list
@@ -296,7 +292,7 @@ Public Class FA_OPMarking
     ''' </summary>
     Public Sub FillRepeater(ByVal pending As Boolean, Optional ByVal all As String = "", Optional ByVal strKeywd As String = Nothing)
         Try
-            Dim Tdt As New DataTable
+            Dim Tdt As DataTable
             Tdt = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), pending, all, strKeywd, hdnOutletCode.Value, txtSelProc.Value)
             If Tdt.Rows.Count > 0 And Not IsNothing(Tdt) Then
                 grdMarking.DataSource = Tdt
@@ -316,10 +312,9 @@ Public Class FA_OPMarking
 
     Public Sub FillMarkedStatus()
         Try
-            Dim dtPending As New DataTable
-            Dim dtMarked As New DataTable
-            Dim dtTotal As New DataTable
-            Dim _genFun As New GenFunction
+            Dim dtPending As DataTable
+            Dim dtMarked As DataTable
+            Dim dtTotal As DataTable
             ' The True query gives the pending count, the False query the mapped count, and "ALL"
             ' the total. Page_Load compares these stored values.
             dtPending = _FAInterfaceBLL.GetOPMapping(Session("HoCode"), True, "", "", hdnOutletCode.Value, txtSelProc.Value)
@@ -354,7 +349,6 @@ Public Class FA_OPMarking
         If IsDBNull(ObjDate) Then
             DateNULLcheck = ""
         Else
-            Dim _genFun As New GenFunction
             DateNULLcheck = _genFun.GetDateString(ObjDate, "dd/MM/yyyy")
         End If
     End Function
